@@ -233,7 +233,7 @@ Partial Public Class Form1
     Private Sub SetupDirectories()
         Try
             Dim directories = {"ss", "done", "segmented", "ui_elements"}
-            For Each dir In directories
+            For Each dir As String In directories
                 If Not Directory.Exists(dir) Then
                     Directory.CreateDirectory(dir)
                 End If

@@ -166,6 +166,15 @@ Public Class Form1
         My.Settings.Save()
     End Sub
 
+    Private Sub ButtonBrowse_Click(sender As Object, e As EventArgs) Handles ButtonBrowse.Click
+        Using dialog As New FolderBrowserDialog()
+            dialog.SelectedPath = TextBoxPath.Text
+            If dialog.ShowDialog() = DialogResult.OK Then
+                TextBoxPath.Text = dialog.SelectedPath
+            End If
+        End Using
+    End Sub
+
     Private Sub ButtonStop_Click(sender As Object, e As EventArgs) Handles ButtonStop.Click
         Timer1.Stop()
         ButtonStop.Enabled = False
