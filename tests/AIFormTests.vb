@@ -58,20 +58,19 @@ Public Class AIFormTests
         Return form.Controls.OfType(Of T)().First(match)
     End Function
 
-    Private Shared Function LogText(form As Form) As String
-        Return Find(Of TextBox)(form, Function(box) box.Multiline).Text
+    Private Shared Function LogLines(form As Form, text As String) As Integer
+        Return Find(Of TextBox)(form, Function(box) box.Multiline).Lines.Count(Function(line) line.Contains(text))
     End Function
 
-    ''' <summary>Captures with Start and Stop until the listener has had one more request and the capture is done.</summary>
+    ''' <summary>Starts capturing; once the listener has had a request, stops and waits for every capture begun to end.</summary>
     Private Shared Sub CaptureOnce(form As AI.Form1, ollama As OllamaListener, url As String, finished As String)
         Find(Of TextBox)(form, Function(box) box.Location = New Point(120, 140)).Text = url
         Find(Of NumericUpDown)(form, Function(box) box.Location = New Point(120, 60)).Value = 1
         Dim before = ollama.Count
-        Dim logLines = LogText(form).Split(ChrW(10)).Count(Function(line) line.Contains(finished))
         Find(Of Button)(form, Function(button) button.Text = "Start Capturing").PerformClick()
         Assert.True(PumpUntil(Function() ollama.Count > before, 60))
         Find(Of Button)(form, Function(button) button.Text = "Stop Capturing").PerformClick()
-        Assert.True(PumpUntil(Function() LogText(form).Split(ChrW(10)).Count(Function(line) line.Contains(finished)) >= ollama.Count - before + logLines, 60))
+        Assert.True(PumpUntil(Function() LogLines(form, finished) = LogLines(form, "Screenshot captured"), 60))
     End Sub
 
     <Fact>
@@ -122,7 +121,7 @@ Public Class AIFormTests
         Using ollama As New OllamaListener(500), form As New AI.Form1()
             form.Show()
             CaptureOnce(form, ollama, ollama.Url, "Failed to get AI description")
-            Assert.Contains("Ollama API error", LogText(form))
+            Assert.NotEqual(0, LogLines(form, "Ollama API error"))
             Assert.Empty(Directory.GetFiles(Path.Combine(folder, "done")))
             Assert.NotEmpty(Directory.GetFiles(Path.Combine(folder, "ss"), "screenshot_*.png"))
         End Using
