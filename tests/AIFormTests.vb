@@ -1,6 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Threading
 Imports Newtonsoft.Json.Linq
 
 Public Class AIFormTests
@@ -13,13 +10,13 @@ Public Class AIFormTests
         Private ReadOnly listener As New HttpListener()
 
         Public Sub New(status As Integer)
-            Dim probe As New TcpListener(IPAddress.Loopback, 0)
+            Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
             probe.Start()
             Url = $"http://localhost:{CType(probe.LocalEndpoint, IPEndPoint).Port}"
             probe.Stop()
             listener.Prefixes.Add(Url & "/")
             listener.Start()
-            Dim serve As New Thread(
+            Dim serve As New Threading.Thread(
                 Sub()
                     Try
                         Do

@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports Bookmap_Pressure_Screenshots
 
 Public Class BookmapTests
