@@ -1,7 +1,7 @@
 Imports Newtonsoft.Json.Linq
 
 Public Class AIFormTests
-    ''' <summary>Plays Ollama on a free local port: records each request, answers with the given status.</summary>
+    ''' <summary>Plays Ollama on a free local port: records each request, answers with the given status after the given delay.</summary>
     Private Class OllamaListener
         Implements IDisposable
 
@@ -9,7 +9,7 @@ Public Class AIFormTests
         Public ReadOnly Requests As New List(Of (Path As String, Body As JObject))
         Private ReadOnly listener As New HttpListener()
 
-        Public Sub New(status As Integer)
+        Public Sub New(status As Integer, Optional delay As Integer = 0)
             Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
             probe.Start()
             Url = $"http://localhost:{CType(probe.LocalEndpoint, IPEndPoint).Port}"
@@ -26,6 +26,7 @@ Public Class AIFormTests
                                     Requests.Add((context.Request.Url.AbsolutePath, JObject.Parse(reader.ReadToEnd())))
                                 End SyncLock
                             End Using
+                            Threading.Thread.Sleep(delay)
                             Dim answer = Text.Encoding.UTF8.GetBytes("{""model"":""llava"",""response"":""A desktop seen by the test listener."",""done"":true}")
                             context.Response.StatusCode = status
                             context.Response.OutputStream.Write(answer, 0, answer.Length)
@@ -59,13 +60,14 @@ Public Class AIFormTests
         Return Find(Of TextBox)(form, Function(box) box.Multiline).Lines.Count(Function(line) line.Contains(text))
     End Function
 
-    ''' <summary>Starts capturing; once the listener has had a request, stops and waits for every capture begun to end.</summary>
-    Private Shared Sub CaptureOnce(form As AI.Form1, ollama As OllamaListener, url As String, finished As String)
+    ''' <summary>Starts capturing; once the listener has had a request and the hold is over, stops and waits for every capture begun to end.</summary>
+    Private Shared Sub CaptureOnce(form As AI.Form1, ollama As OllamaListener, url As String, finished As String, Optional holdSeconds As Integer = 0)
         Find(Of TextBox)(form, Function(box) box.Location = New Point(120, 140)).Text = url
         Find(Of NumericUpDown)(form, Function(box) box.Location = New Point(120, 60)).Value = 1
         Dim before = ollama.Count
         Find(Of Button)(form, Function(button) button.Text = "Start Capturing").PerformClick()
         Assert.True(PumpUntil(Function() ollama.Count > before, 60))
+        PumpUntil(Function() False, holdSeconds)
         Find(Of Button)(form, Function(button) button.Text = "Stop Capturing").PerformClick()
         Assert.True(PumpUntil(Function() LogLines(form, finished) = LogLines(form, "Screenshot captured"), 60))
     End Sub
@@ -109,6 +111,16 @@ Public Class AIFormTests
                 Assert.True(IO.File.Exists(Path.Combine(folder, "ui_elements", $"elements_{timestamp}.json")))
             Next
             Assert.Empty(Directory.GetFiles(Path.Combine(folder, "ss")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Capture_WhileOllamaAnswersSlowly_BeginsNoOtherCapture()
+        NewWorkingFolder()
+        Using ollama As New OllamaListener(200, 4000), form As New AI.Form1()
+            form.Show()
+            CaptureOnce(form, ollama, ollama.Url, "All files moved", 3)
+            Assert.Equal(1, LogLines(form, "Screenshot captured"))
         End Using
     End Sub
 

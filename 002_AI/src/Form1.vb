@@ -12,6 +12,7 @@ Partial Public Class Form1
     Private WithEvents captureTimer As New Timer()
     Private httpClient As New HttpClient()
     Private isCapturing As Boolean = False
+    Private isAnalyzing As Boolean = False
     Private selectedScreen As Screen
 
     ' UI Elements
@@ -261,7 +262,7 @@ Partial Public Class Form1
             Next
 
             If screenComboBox.Items.Count > 0 Then
-                screenComboBox.SelectedIndex = 0
+                screenComboBox.SelectedIndex = Array.FindIndex(Screen.AllScreens, Function(s) s.Primary)
             End If
 
             LogMessage($"🖥️ Detected {Screen.AllScreens.Length} screen(s)")
@@ -316,7 +317,8 @@ Partial Public Class Form1
     End Sub
 
     Private Async Sub CaptureTimer_Tick(sender As Object, e As EventArgs)
-        If Not isCapturing Then Return
+        If Not isCapturing OrElse isAnalyzing Then Return
+        isAnalyzing = True
 
         Try
             Dim timestamp = DateTime.Now.ToString("yyyyMMdd_HHmmss")
@@ -420,10 +422,15 @@ Partial Public Class Form1
 
         Catch ex As Exception
             LogMessage($"❌ Error during advanced capture: {ex.Message}")
+        Finally
+            isAnalyzing = False
         End Try
     End Sub
 
     Private Async Function PerformUISegmentation(imagePath As String, timestamp As String) As Task(Of (List(Of UIElement), String))
+        Dim minButtonSize = minButtonSizeNumeric.Value
+        Dim confidenceThreshold = confidenceThresholdNumeric.Value
+        Dim advancedAnalysis = uiAnalysisCheckBox.Checked
         Return Await Task.Run(Function()
             Dim detectedElements As New List(Of UIElement)
             Dim segmentedImagePath As String = Path.Combine("segmented", $"segmented_{timestamp}.png")
@@ -452,7 +459,7 @@ Partial Public Class Form1
                                         Dim rect As OpenCvSharp.Rect = Cv2.BoundingRect(contour)
 
                                         ' Filter by minimum size
-                                        If rect.Width >= minButtonSizeNumeric.Value AndAlso rect.Height >= 20 Then
+                                        If rect.Width >= minButtonSize AndAlso rect.Height >= 20 Then
                                             Dim element As New UIElement()
                                             element.Bounds = New Rectangle(rect.X, rect.Y, rect.Width, rect.Height)
 
@@ -460,7 +467,7 @@ Partial Public Class Form1
                                             element.Confidence = AnalyzeElementConfidence(gray, rect)
 
                                             ' Filter by confidence threshold
-                                            If element.Confidence >= confidenceThresholdNumeric.Value Then
+                                            If element.Confidence >= confidenceThreshold Then
                                                 element.Type = ClassifyUIElement(gray, rect)
                                                 detectedElements.Add(element)
 
@@ -483,7 +490,7 @@ Partial Public Class Form1
                             End If
 
                             ' Additional detection methods
-                            If uiAnalysisCheckBox.Checked Then
+                            If advancedAnalysis Then
                                 detectedElements.AddRange(DetectTextAreas(gray))
                                 detectedElements.AddRange(DetectFrames(gray))
                             End If
