@@ -144,9 +144,10 @@ Public Class Form1
         Catch ex As Exception
             If Not isPreviewOnly Then
                 Timer1.Stop()
-                ' PerformClick resets the buttons and writes its own title. The error text below
-                ' is set afterwards so it is not overwritten.
-                ButtonStop.PerformClick() ' Stop the loop on real error
+                ' ButtonStop_Click resets the buttons and writes its own title. The error text
+                ' below is set afterwards so it is not overwritten. It is called directly, as
+                ' PerformClick does nothing while the form is hidden for a selection.
+                ButtonStop_Click(ButtonStop, EventArgs.Empty) ' Stop the loop on real error
             End If
             Me.Text = "Error: " & ex.Message
             Me.ForeColor = Color.Red
