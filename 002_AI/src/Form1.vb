@@ -519,7 +519,7 @@ Partial Public Class Form1
                 Cv2.MeanStdDev(elementROI, mean, stdDev)
 
                 ' Aspect ratio confidence
-                Dim aspectRatio As Double = CDbl(rect.Width) / CDbl(rect.Height)
+                Dim aspectRatio As Double = rect.Width / rect.Height
                 Dim aspectConfidence As Double = If(aspectRatio >= 0.3 AndAlso aspectRatio <= 5.0, 0.3, 0.1)
 
                 ' Contrast confidence
@@ -538,7 +538,7 @@ Partial Public Class Form1
 
     Private Function ClassifyUIElement(grayImage As Mat, rect As OpenCvSharp.Rect) As String
         Try
-            Dim aspectRatio As Double = CDbl(rect.Width) / CDbl(rect.Height)
+            Dim aspectRatio As Double = rect.Width / rect.Height
 
             ' Simple classification based on size and aspect ratio
             If aspectRatio > 2.5 AndAlso rect.Height >= 20 AndAlso rect.Height <= 50 Then
@@ -574,7 +574,7 @@ Partial Public Class Form1
                                 Dim rect As OpenCvSharp.Rect = Cv2.BoundingRect(contour)
 
                                 ' Text areas are typically wider than they are tall
-                                If rect.Width >= 100 AndAlso rect.Height >= 50 AndAlso CDbl(rect.Width) / CDbl(rect.Height) > 2.0 Then
+                                If rect.Width >= 100 AndAlso rect.Height >= 50 AndAlso rect.Width / rect.Height > 2.0 Then
                                     Dim element As New UIElement()
                                     element.Type = "TextArea"
                                     element.Bounds = New Rectangle(rect.X, rect.Y, rect.Width, rect.Height)
