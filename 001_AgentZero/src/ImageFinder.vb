@@ -99,11 +99,11 @@ Public Class ImageFinder
         End If
 
         Dim startTime As DateTime = DateTime.Now
-        Dim processingStarted As DateTime = startTime
-        Dim pixelsChecked As Integer = 0
-        ' Counts grid positions, not pixels. For a 1920x1080 capture and a 100x100 template this
-        ' is (1820\4+1)*(980\4+1) = 456*246 = 112176.
-        Dim totalPixels As Integer = (maxX \ stepSize + 1) * (maxY \ stepSize + 1)
+        Dim lastReportTime As DateTime = startTime
+        Dim positionsChecked As Integer = 0
+        ' For a 1920x1080 capture and a 100x100 template this is (1820\4+1)*(980\4+1) =
+        ' 456*246 = 112176.
+        Dim totalPositions As Integer = (maxX \ stepSize + 1) * (maxY \ stepSize + 1)
         Dim lastProgressReport As Integer = -1
 
         ' Variables for best match (in case we don't find an exact match)
@@ -149,18 +149,18 @@ Public Class ImageFinder
                     LogToTextBox($"Skipping position ({x}, {y}): {ex.Message}")
                 End Try
 
-                pixelsChecked += 1
+                positionsChecked += 1
 
                 ' Report progress less frequently but still updating the GUI
-                Dim progressPercent = CInt((pixelsChecked * 100.0) / totalPixels)
+                Dim progressPercent = CInt((positionsChecked * 100.0) / totalPositions)
 
                 ' Report progress every 10% or every 5 seconds
                 Dim currentTime = DateTime.Now
                 ' AndAlso binds tighter than OrElse. A report fires on a new multiple-of-10
                 ' percentage, or when 5 seconds have passed since the previous report, because
-                ' processingStarted is reset on each report.
+                ' lastReportTime is reset on each report.
                 If progressPercent > lastProgressReport AndAlso progressPercent Mod 10 = 0 OrElse
-               (currentTime - processingStarted).TotalSeconds >= 5 Then
+               (currentTime - lastReportTime).TotalSeconds >= 5 Then
 
                     ' Calculate progress information
                     Dim elapsedSeconds = (currentTime - startTime).TotalSeconds
@@ -186,7 +186,7 @@ Public Class ImageFinder
 
                     ' Update progress markers
                     lastProgressReport = progressPercent
-                    processingStarted = currentTime
+                    lastReportTime = currentTime
                 End If
             Next
         Next
